@@ -25,10 +25,10 @@ Public Class Orden
     Dim dtCarga As New DataTable("CARGA")
     Dim dtaux As New DataTable("DESCRIPCION")
     Dim dtverifica As New DataTable("VERIFICA")
-    Dim dt As DataTable
+    Dim dt As New DataTable
     Dim dtFormaPago As New DataTable("FORMAPAGO")
     Dim dtCierre As DataTable
-    Dim dtConsulta As DataTable
+    Dim dtConsulta As New DataTable("CONSULTA")
     Dim dr As SqlDataReader
     Dim da As SqlDataAdapter
     ''' <summary>
@@ -280,6 +280,10 @@ Public Class Orden
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
         Try
+            ' The sheet's lines are removed first, so that after the loop they are exactly the grid's rows.
+            sql = "DELETE FROM COMIBANDETALLE WHERE CODOPERACION = @CODOPERACION"
+            cmd.Parameters.Clear()
+            AgregarParametro("@CODOPERACION", codOperacion)
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
             'CargarDetalle
@@ -1073,8 +1077,8 @@ Public Class Orden
         ser.Abrir(sqlc)
         da = New SqlDataAdapter
         sql = ""
-        sql = " SELECT agecod FROM COMIBAN " & _
-        " WHERE CODOPERACION " & _
+        sql = " SELECT agecod FROM COMIBANDETALLE " & _
+        " WHERE " & _
         "MES = @MES " & _
         "AND ANHO = @ANHO " & _
         " "
@@ -1175,7 +1179,20 @@ Public Class Orden
         Return dtaux
     End Function
 
+    ''' <summary>
+    ''' Lists the COMIBAN headers of codEmpresa with their date range as dd/mm/yyyy, narrowed by
+    ''' condicion, the SQL condition the caller appends (empty for all).
+    ''' </summary>
     Public Function DsRecorrerConsulta(ByVal condicion As String, ByVal codEmpresa As Long) As DataTable
+        dtConsulta.Rows.Clear()
+        ser.Abrir(sqlc)
+        sql = ""
+        sql = " SELECT CODOPERACION, MES, ANHO, " & _
+        "CONVERT(VARCHAR(10),fechacomprobantesdesde,103) AS fechacomprobantesdesde, " & _
+        "CONVERT(VARCHAR(10),fechacomprobanteshasta,103) AS fechacomprobanteshasta" & _
+        "   FROM COMIBAN WHERE CODEMPRESA = @CODEMPRESA " & condicion
+        cmd.Parameters.Clear()
+        AgregarParametro("@CODEMPRESA", codEmpresa)
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql

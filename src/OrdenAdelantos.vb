@@ -19,12 +19,12 @@ Public Class OrdenAdelantos
     Private dtDescripcion As New DataTable("DESCRIPCION")
     Private dtCarga As New DataTable("CARGA")
     Private dtverifica As New DataTable("VERIFICA")
-    Private dt As DataTable 'Objeto de tipo tabla para recorrer los datos y escribir en la base de datos
+    Private dt As New DataTable 'Objeto de tipo tabla para recorrer los datos y escribir en la base de datos
     Private dtaux As New DataTable("DESCRIPCION")
     Private dtFormaPago As New DataTable("FORMAPAGO")
     Private dtSaldoCliente As New DataTable("SALDOCLIENTE")
     Private dtCierre As DataTable
-    Private dtConsulta As DataTable
+    Private dtConsulta As New DataTable("CONSULTA")
     Private dr As SqlDataReader
     Private da As SqlDataAdapter
 
@@ -431,6 +431,13 @@ Public Class OrdenAdelantos
 
 
     Public Function DsRecorrerConsulta(ByVal condicion As String, ByVal codEmpresa As Long) As DataTable
+        dtConsulta.Rows.Clear()
+        ser.Abrir(sqlc)
+        sql = ""
+        sql = " SELECT CODOPERACION, MES, ANHO, CONVERT(VARCHAR(10),FECHAADELANTO,103) as fechaAdelanto " & _
+              "   FROM ADELANTOS WHERE CODEMPRESA = @CODEMPRESA " & condicion
+        cmd.Parameters.Clear()
+        AgregarParametro("@CODEMPRESA", codEmpresa)
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
