@@ -83,6 +83,28 @@ Public MustInherit Class Ayudas
         Return CLng(Valor("SELECT MAX(CODOPERACION) FROM COMIBAN"))
     End Function
 
+    ''' <summary>An advance grid: one row an agent, with the advance's date and its marks.</summary>
+    Protected Shared Function GrillaAdelantos(ParamArray agentes() As String) As DataTable
+        Dim t As New DataTable
+        For Each c In "agecod cedula interb zona deszona agente adelanto fechaAdelanto anho mes activo ModificoUsuario".Split(" "c)
+            t.Columns.Add(c, GetType(String))
+        Next
+        t.Columns.Add("LIN", GetType(Integer))
+        For Each c In "CONCILIAR giros minicarga".Split(" "c)
+            t.Columns.Add(c, GetType(Boolean)).DefaultValue = False
+        Next
+        For Each a In agentes
+            t.Rows.Add(a, "C" & a, "I" & a, "Z1", "Zona 1", "Agente " & a, "1000", "10/12/2026", "2026", "12", "1", "NO", t.Rows.Count + 1)
+        Next
+        Return t
+    End Function
+
+    ''' <summary>Stores an advance sheet of these agents through OrdenAdelantos.Insertar and gives its number.</summary>
+    Protected Shared Function HojaAdelantos(ParamArray agentes() As String) As Long
+        Assert.True(New OrdenAdelantos().Insertar(1, 7, "12", "2026", GrillaAdelantos(agentes), "10/12/2026"))
+        Return CLng(Valor("SELECT MAX(CODOPERACION) FROM ADELANTOS"))
+    End Function
+
     Protected Shared Function LineasDe(ByVal tabla As String, ByVal codigo As Long) As DataTable
         Return Sql("SELECT * FROM " & tabla & " WHERE CODOPERACION = @p0 ORDER BY LINEANUMERO", codigo)
     End Function
