@@ -136,6 +136,7 @@ Public Class OrdenTests
         Assert.Equal(3, detalle.Rows.Count)
         Assert.Equal({"05/12/2026", "DEP", "A1"}, {detalle.Rows(0)("FECHA_MOV"), detalle.Rows(0)("TIPO_MOV"), detalle.Rows(0)("COMPROBANTE")})
         Assert.Equal(0D, CDec(detalle.Rows(2)("IMPORTEC")))
+        Assert.Equal(3, New OrdenAdelantos().DsRecorrerDetalle(900).Rows.Count)
         Assert.Equal({"A1", "A1"}, o.DsRecorrerDetalleDuplicados(900).Rows.Cast(Of DataRow).Select(Function(r) r("comprobantenro")))
         Assert.Equal(1, o.DsValidarparaEliminar(900).Rows.Count)
         Assert.Equal(0, New OrdenAdelantos().DsValidarparaEliminar(901).Rows.Count)

@@ -7,7 +7,9 @@ need=""
 for c in mono:mono-complete Xvfb:xvfb xdotool:xdotool; do command -v "${c%%:*}" >/dev/null || need="$need ${c#*:}"; done
 if [ -n "$need" ]; then apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null; fi
 bash stubs/SqlServer/start.sh
-export DISPLAY=:${TEST_DISPLAY:-99}
+N=99
+while [ -e /tmp/.X$N-lock ]; do N=$((N + 1)); done
+export DISPLAY=:$N
 Xvfb "$DISPLAY" -screen 0 1024x768x24 >/dev/null 2>&1 &
 XVFB=$!
 ( while sleep 0.3; do
