@@ -269,9 +269,9 @@ Public Class Orden
     End Function
 
     ''' <summary>
-    ''' Writes every grid row as a new COMIBANDETALLE line under codOperacion, with amounts
-    ''' converted from the '.'/',' text form. Each line keeps its row's LIN and codsecuencia, and
-    ''' estado follows CONCILIAR.
+    ''' Deletes the sheet's lines, then writes every grid row as a new COMIBANDETALLE line under
+    ''' codOperacion, with amounts converted from the '.'/',' text form. Each line keeps its row's LIN
+    ''' and codsecuencia, and estado follows CONCILIAR.
     ''' </summary>
     Public Function Modificar(ByVal codOperacion As String, ByVal codEmpresa As Long, ByVal codUsuario As Long, ByVal mes As String, ByVal anho As String, ByVal dtDetalle As DataTable) As Boolean
         Dim codigo_orden As Long
@@ -280,7 +280,7 @@ Public Class Orden
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
         Try
-            ' The sheet's lines are removed first, so that after the loop they are exactly the grid's rows.
+            ' The sheet's lines are removed first, so that after the loop they are the grid's rows.
             sql = "DELETE FROM COMIBANDETALLE WHERE CODOPERACION = @CODOPERACION"
             cmd.Parameters.Clear()
             AgregarParametro("@CODOPERACION", codOperacion)

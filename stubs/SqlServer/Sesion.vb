@@ -273,8 +273,7 @@ Class Sesion
                     Do
                         If lector.FieldCount > 0 Then
                             conFilas = True
-                            EscribirResultado(lector, sql)
-                            Done(fin, &H10, &HC1, filasLeidas)
+                            Done(fin, &H10, &HC1, EscribirResultado(lector, sql))
                         End If
                     Loop While lector.NextResult()
                     If Not conFilas Then Done(fin, &H10, 0, Math.Max(lector.RecordsAffected, 0))
@@ -293,9 +292,8 @@ Class Sesion
         End If
     End Sub
 
-    Private filasLeidas As Long
-
-    Private Sub EscribirResultado(ByVal lector As NpgsqlDataReader, ByVal sql As String)
+    ' Writes COLMETADATA and the rows; gives the row count.
+    Private Function EscribirResultado(ByVal lector As NpgsqlDataReader, ByVal sql As String) As Long
         Dim n = lector.FieldCount
         Dim filas As New List(Of Object())
         While lector.Read()
@@ -303,7 +301,6 @@ Class Sesion
             lector.GetValues(fila)
             filas.Add(fila)
         End While
-        filasLeidas = filas.Count
         Dim escalas(n - 1) As Integer
         salida.WriteByte(&H81)
         U16(CUShort(n))
@@ -338,7 +335,8 @@ Class Sesion
                 EscribirValor(fila(i), lector.GetFieldType(i), escalas(i))
             Next
         Next
-    End Sub
+        Return filas.Count
+    End Function
 
     ' Column names come back spelled as in the statement, where they appear there.
     Private Shared Function NombreComoEnSql(ByVal nombre As String, ByVal sql As String) As String
