@@ -19,8 +19,8 @@ Public Class Orden
     Dim dtCodigo As New DataTable("CODIGO")
     Dim dtDescripcion As New DataTable("DESCRIPCION")
     ''' <summary>
-    ''' dtCarga is returned by DsRecorrerDescripcion, DsRecorrerFilas, DsRecorrerFilas_viejo and
-    ''' DsValidarparaEliminar alike, so calling any one of them clears what another returned.
+    ''' dtCarga is returned by DsRecorrerFilas, DsRecorrerFilas_viejo and DsValidarparaEliminar
+    ''' alike, so calling any one of them clears what another returned.
     ''' </summary>
     Dim dtCarga As New DataTable("CARGA")
     Dim dtaux As New DataTable("DESCRIPCION")
@@ -1091,6 +1091,7 @@ Public Class Orden
             da = New SqlDataAdapter(cmd)
             da.Fill(dtverifica)
         Catch exc As Exception
+            MsgBox(exc.ToString())
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -1102,7 +1103,7 @@ Public Class Orden
     ''' (style 103). codigo is a Long, so it is concatenated into the SQL as digits only.
     ''' </summary>
     Public Function DsRecorrerDescripcion(ByVal codigo As Long) As DataTable
-        dtCarga.Rows.Clear()
+        dtDescripcion.Rows.Clear()
         ser.Abrir(sqlc)
         sql = ""
         sql = " SELECT  ANHO, MES, " & _
@@ -1118,15 +1119,13 @@ Public Class Orden
             cmd.CommandTimeout = 5 * 60000
             cmd.CommandText = sql
             da = New SqlDataAdapter(cmd)
-            ' Fill adds missing columns but keeps those from earlier fills of dtCarga. The
-            ' returned table can therefore carry extra columns left at DBNull.
-            da.Fill(dtCarga)
+            da.Fill(dtDescripcion)
         Catch exc As Exception
             MsgBox(exc.ToString())
         Finally
             ser.Cerrar(sqlc)
         End Try
-        Return dtCarga
+        Return dtDescripcion
     End Function
 
     Public Function DsRecorrerDetalle(ByVal codigo As Long) As DataTable
@@ -1460,7 +1459,7 @@ Public Class Orden
 
     ''' <summary>
     ''' A non-empty result means the operation has at least one IMPORTARDATOSDETALLE row with
-    ''' REALIZADO = 1, one row per match. Errors are swallowed and give an empty table.
+    ''' REALIZADO = 1, one row per match. Errors are shown and give an empty table.
     ''' </summary>
     Public Function DsValidarparaEliminar(ByVal codigo As Long) As DataTable
         dtCarga.Rows.Clear()
@@ -1474,6 +1473,7 @@ Public Class Orden
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCarga)
         Catch exc As Exception
+            MsgBox(exc.ToString())
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -2100,7 +2100,7 @@ Public Class Orden
             AgregarParametro("@pago", pago)
             AgregarParametro("@retencion", retencion)
             AgregarParametro("@apagar", apagar)
-            AgregarParametro("@multa", 0)
+            AgregarParametro("@multa", multa)
 
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
@@ -2127,7 +2127,7 @@ Public Class Orden
     ''' <summary>
     ''' Returns one row per payment-form entry of the agent's NUMFAMILIA '13' purchases in the date
     ''' range, with the type code ('' when NULL) and its amount. CODSECUENCIA is not filtered, so
-    ''' purchases of base and split lines both appear. Errors are swallowed and give an empty table.
+    ''' purchases of base and split lines both appear. Errors are shown and give an empty table.
     ''' </summary>
     Public Function DsFormaPago(ByVal codigoAge As String, ByVal FECHA1 As String, ByVal FECHA2 As String) As DataTable
         dtFormaPago.Rows.Clear()
@@ -2155,6 +2155,7 @@ Public Class Orden
             da = New SqlDataAdapter(cmd)
             da.Fill(dtFormaPago)
         Catch exc As Exception
+            MsgBox(exc.ToString())
         Finally
             ser.Cerrar(sqlc)
         End Try

@@ -348,7 +348,7 @@ Public Class OrdenAdelantos
             da = New SqlDataAdapter(cmd)
             da.Fill(dtverifica)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -357,7 +357,7 @@ Public Class OrdenAdelantos
 
 
     Public Function DsRecorrerDescripcion(ByVal codigo As Long) As DataTable
-        dtCarga.Rows.Clear()
+        dtDescripcion.Rows.Clear()
         ser.Abrir(sqlc)
         sql = ""
         sql = " SELECT " & _
@@ -370,13 +370,13 @@ Public Class OrdenAdelantos
             cmd.CommandTimeout = 300000
             cmd.CommandText = sql
             da = New SqlDataAdapter(cmd)
-            da.Fill(dtCarga)
+            da.Fill(dtDescripcion)
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
-        Return dtCarga
+        Return dtDescripcion
     End Function
 
 
@@ -530,7 +530,7 @@ Public Class OrdenAdelantos
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCarga)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -1096,6 +1096,7 @@ Public Class OrdenAdelantos
             da = New SqlDataAdapter(cmd)
             da.Fill(dtFormaPago)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -1175,7 +1176,7 @@ Public Class OrdenAdelantos
         ser.Abrir(sqlc)
         da = New SqlDataAdapter
         sql = ""
-        sql = " SELECT SUM(CASE V.CODMONEDA  WHEN 1 THEN FC.SALDOCUOTA  ELSE FC.SALDOCUOTA * V.COTIZACION1 END) AS SALDOFACTURA " & _
+        sql = " SELECT ISNULL(SUM(CASE V.CODMONEDA  WHEN 1 THEN FC.SALDOCUOTA  ELSE FC.SALDOCUOTA * V.COTIZACION1 END), 0) AS SALDOFACTURA " & _
               " FROM FACTURACOBRAR FC, VENTAS V, CLIENTES C WHERE FC.CODVENTA = V.CODVENTA AND C.CODCLIENTE = V.CODCLIENTE " & _
               " AND C.CODEMPRESA =   " & codEmpresa & " AND C.CODPROVEEDOR =  @CODPROVEEDOR"
         cmd.Parameters.Clear()
@@ -1203,7 +1204,7 @@ Public Class OrdenAdelantos
                 Return True
             End If
         Catch ex As Exception
-            Return True
+            Return False
         Finally
             ser.Cerrar(sqlc)
         End Try

@@ -112,5 +112,8 @@ Public Class OrdenAdelantosTests
         Assert.False(o.VerificarSaldoCliente("301", "600", 1))
         Assert.True(o.VerificarSaldoCliente("301", "400", 1))
         Assert.True(o.VerificarSaldoCliente("302", "9000", 1))
+        Proveedor(303, "S3", 100)
+        Assert.False(o.VerificarSaldoCliente("303", "500", 1))
+        Assert.True(o.VerificarSaldoCliente("303", "50", 1))
     End Sub
 End Class

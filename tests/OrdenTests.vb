@@ -185,7 +185,7 @@ Public Class OrdenTests
         Dim codigo = HojaOrden("U1", "U2")
         Assert.True(New Orden().InsertarUno(codigo, 1, 7, "12", "2026", Desde, Hasta, GrillaOrden("U1", "U2"), "S", "Sup", "U3", "C", "I", "T", "Agente", "N", "Ns", "Nb", "1", "2", "3", "4", "5", "6", "7", "8", "9", "10"))
         Dim l = LineasDe("COMIBANDETALLE", codigo).Rows(2)
-        Assert.Equal({3D, 9D, 0D, 1D, 0D, 0D}, {l("LINEANUMERO"), l("apagar"), l("pagoban"), l("activo"), l("multa"), l("codsecuencia")})
+        Assert.Equal({3D, 9D, 0D, 1D, 10D, 0D}, {l("LINEANUMERO"), l("apagar"), l("pagoban"), l("activo"), l("multa"), l("codsecuencia")})
         Assert.Equal("0", l("nroremision"))
     End Sub
 

@@ -10,7 +10,8 @@ bash stubs/SqlServer/start.sh
 N=99
 while [ -e /tmp/.X$N-lock ]; do N=$((N + 1)); done
 export DISPLAY=:$N
-Xvfb "$DISPLAY" -screen 0 1024x768x24 >/dev/null 2>&1 &
+# Tall, so that the OK button of a box showing a long error stays on the screen.
+Xvfb "$DISPLAY" -screen 0 1024x8192x24 >/dev/null 2>&1 &
 XVFB=$!
 ( while sleep 0.3; do
     for w in $(xdotool search --onlyvisible --name '^OK$' 2>/dev/null); do xdotool mousemove --window "$w" 3 3 click 1 2>/dev/null; done
