@@ -111,9 +111,9 @@ Public Class Orden
                 Dim nombres As String
                 Dim nombreb As String
 
-                Dim numfactura As String
+                Dim facant As String
                 Dim descant As String
-                Dim reserv As String
+                Dim saldoant As String
                 Dim comision As String
                 Dim factura As String
                 Dim descuento As String
@@ -147,9 +147,9 @@ Public Class Orden
                 nombre = dtDetalle.Rows(x).Item("nombre")
                 nombres = dtDetalle.Rows(x).Item("nombres")
                 nombreb = dtDetalle.Rows(x).Item("nombreb")
-                numfactura = dtDetalle.Rows(x).Item("facant")
+                facant = dtDetalle.Rows(x).Item("facant")
                 descant = dtDetalle.Rows(x).Item("descant")
-                reserv = dtDetalle.Rows(x).Item("saldoant")
+                saldoant = dtDetalle.Rows(x).Item("saldoant")
                 comision = dtDetalle.Rows(x).Item("comision")
                 factura = dtDetalle.Rows(x).Item("factura")
                 descuento = dtDetalle.Rows(x).Item("descuento")
@@ -218,9 +218,9 @@ Public Class Orden
                 AgregarParametro("@anho", anho)
                 AgregarParametro("@mes", mes)
                 AgregarParametro("@nroremision", remision)
-                AgregarParametro("@facant", numfactura)
+                AgregarParametro("@facant", facant)
                 AgregarParametro("@descant", descant)
-                AgregarParametro("@saldoant", reserv)
+                AgregarParametro("@saldoant", saldoant)
                 AgregarParametro("@comision", comision)
                 AgregarParametro("@factura", factura)
                 AgregarParametro("@descuento", descuento)
@@ -274,7 +274,7 @@ Public Class Orden
     ''' and codsecuencia, and estado follows CONCILIAR.
     ''' </summary>
     Public Function Modificar(ByVal codOperacion As String, ByVal codEmpresa As Long, ByVal codUsuario As Long, ByVal mes As String, ByVal anho As String, ByVal dtDetalle As DataTable) As Boolean
-        Dim codigo_orden As Long
+        Dim LIN As Long
         ser.Abrir(sqlc)
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarImportarDatos")
         cmd.Connection = sqlc
@@ -290,7 +290,7 @@ Public Class Orden
             For x = 0 To dtDetalle.Rows.Count - 1
 
                 If dtDetalle.Rows(x).Item("LIN") = 1075 Then
-                    codigo_orden = dtDetalle.Rows(x).Item("LIN")
+                    LIN = dtDetalle.Rows(x).Item("LIN")
                 End If
 
                 Dim agecod As String
@@ -300,7 +300,7 @@ Public Class Orden
 
 
                 Dim supcod As String
-                Dim superior As String
+                Dim supervisor As String
                 Dim agente As String
                 Dim nombre As String
                 Dim nombres As String
@@ -331,7 +331,7 @@ Public Class Orden
 
 
                 supcod = dtDetalle.Rows(x).Item("supcod")
-                superior = dtDetalle.Rows(x).Item("supervisor")
+                supervisor = dtDetalle.Rows(x).Item("supervisor")
                 agecod = dtDetalle.Rows(x).Item("agecod")
                 cedula = dtDetalle.Rows(x).Item("cedula")
                 interb = dtDetalle.Rows(x).Item("interb")
@@ -455,7 +455,7 @@ Public Class Orden
                 cmd.Parameters.Clear()
                 AgregarParametro("@CODOPERACION", codOperacion)
                 AgregarParametro("@supcod", supcod)
-                AgregarParametro("@supervisor", superior)
+                AgregarParametro("@supervisor", supervisor)
                 AgregarParametro("@agecod", agecod)
                 AgregarParametro("@cedula", cedula)
                 AgregarParametro("@interb", interb)
@@ -492,23 +492,23 @@ Public Class Orden
                 ' Set before the insert runs, so when an insert fails the messages show that row's
                 ' LIN. If a row fails while its cells are read, they show the previous row's LIN,
                 ' or 0 on the first row.
-                codigo_orden = dtDetalle.Rows(x).Item("LIN")
+                LIN = dtDetalle.Rows(x).Item("LIN")
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
             Next
             myTrans.Commit()
             Modificar = True
         Catch exc As Exception
-            MsgBox(codigo_orden.ToString)
+            MsgBox(LIN.ToString)
 
-            MsgBox(exc.ToString() & codigo_orden.ToString)
+            MsgBox(exc.ToString() & LIN.ToString)
 
             Try
                 myTrans.Rollback("ModificarImportarDatos")
-                MsgBox(exc.ToString() & codigo_orden.ToString)
+                MsgBox(exc.ToString() & LIN.ToString)
             Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
-                    MsgBox(ex2.ToString() & codigo_orden.ToString)
+                    MsgBox(ex2.ToString() & LIN.ToString)
                     Return False
                 End If
             End Try
@@ -524,7 +524,7 @@ Public Class Orden
     ''' other row is skipped and stays as stored.
     ''' </summary>
     Public Function ModificarSoloMarcados(ByVal codOperacion As String, ByVal codEmpresa As Long, ByVal codUsuario As Long, ByVal mes As String, ByVal anho As String, ByVal dtDetalle As DataTable) As Boolean
-        Dim codigo_orden As Long
+        Dim LIN As Long
         ser.Abrir(sqlc)
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarImportarDatos")
         cmd.Connection = sqlc
@@ -776,9 +776,9 @@ Public Class Orden
                     AgregarParametro("@pagoche", pagoche)
                     AgregarParametro("@tcash", tcash)
 
-                    ' codigo_orden serves only the error messages and holds the LIN of the row
+                    ' LIN serves only the error messages: the line number of the row
                     ' being updated.
-                    codigo_orden = dtDetalle.Rows(x).Item("LIN")
+                    LIN = dtDetalle.Rows(x).Item("LIN")
 
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
@@ -788,16 +788,16 @@ Public Class Orden
             myTrans.Commit()
             Return True
         Catch exc As Exception
-            MsgBox(codigo_orden.ToString)
+            MsgBox(LIN.ToString)
 
-            MsgBox(exc.ToString() & codigo_orden.ToString)
+            MsgBox(exc.ToString() & LIN.ToString)
 
             Try
                 myTrans.Rollback("ModificarImportarDatos")
-                MsgBox(exc.ToString() & codigo_orden.ToString)
+                MsgBox(exc.ToString() & LIN.ToString)
             Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
-                    MsgBox(ex2.ToString() & codigo_orden.ToString)
+                    MsgBox(ex2.ToString() & LIN.ToString)
                     Return False
                 End If
             End Try
@@ -814,7 +814,7 @@ Public Class Orden
     ''' values.
     ''' </summary>
     Public Function ModificarSoloLinea(ByVal codOperacion As String, ByVal codEmpresa As Long, ByVal codUsuario As Long, ByVal mes As String, ByVal anho As String, ByVal dtDetalle As DataTable) As Boolean
-        Dim codigo_orden As Long
+        Dim LIN As Long
         ser.Abrir(sqlc)
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarImportarDatos")
         cmd.Connection = sqlc
@@ -982,7 +982,7 @@ Public Class Orden
                 AgregarParametro("@nopag", nopag)
                 AgregarParametro("@multa", multa)
 
-                codigo_orden = dtDetalle.Rows(x).Item("LIN")
+                LIN = dtDetalle.Rows(x).Item("LIN")
 
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
@@ -990,16 +990,16 @@ Public Class Orden
             myTrans.Commit()
             Return True
         Catch exc As Exception
-            MsgBox(codigo_orden.ToString)
+            MsgBox(LIN.ToString)
 
-            MsgBox(exc.ToString() & codigo_orden.ToString)
+            MsgBox(exc.ToString() & LIN.ToString)
 
             Try
                 myTrans.Rollback("ModificarImportarDatos")
-                MsgBox(exc.ToString() & codigo_orden.ToString)
+                MsgBox(exc.ToString() & LIN.ToString)
             Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
-                    MsgBox(ex2.ToString() & codigo_orden.ToString)
+                    MsgBox(ex2.ToString() & LIN.ToString)
                     Return False
                 End If
             End Try
@@ -1589,7 +1589,7 @@ Public Class Orden
                 Dim activo As String
                 Dim remision As String
 
-                Dim numfactura As String
+                Dim facant As String
                 Dim descant As String
                 Dim descuento As String
                 Dim pago As String
@@ -1602,7 +1602,7 @@ Public Class Orden
                 Dim arecuperar As String
                 Dim nopag As String
 
-                Dim reserv As String
+                Dim saldoant As String
 
 
                 supcod = dt.Rows(x).Item("supcod")
@@ -1615,9 +1615,9 @@ Public Class Orden
                 nombre = dt.Rows(x).Item("nombre")
                 nombres = dt.Rows(x).Item("nombres")
                 nombreb = dt.Rows(x).Item("nombreb")
-                numfactura = dt.Rows(x).Item("facant")
+                facant = dt.Rows(x).Item("facant")
                 descant = dt.Rows(x).Item("descant")
-                reserv = dt.Rows(x).Item("saldoant")
+                saldoant = dt.Rows(x).Item("saldoant")
                 comision = dt.Rows(x).Item("comision")
                 factura = dt.Rows(x).Item("factura")
                 descuento = dt.Rows(x).Item("descuento")
@@ -1642,21 +1642,21 @@ Public Class Orden
 
                 estado = 0
 
-                numfactura = dt.Rows(x).Item("facant")
+                facant = dt.Rows(x).Item("facant")
                 ' The stored value is turned back into text with the current culture before the
                 ' same '.'/',' swap. The amount survives only when that text uses ',' for
                 ' decimals: 1234.56 shown as "1234,56" is stored as "1234.56". The same value
                 ' shown as "1234.56" would become "123456".
-                numfactura = numfactura.Replace(".", "")
-                numfactura = numfactura.Replace(",", ".")
+                facant = facant.Replace(".", "")
+                facant = facant.Replace(",", ".")
 
                 descant = dt.Rows(x).Item("descant")
                 descant = descant.Replace(".", "")
                 descant = descant.Replace(",", ".")
 
-                reserv = dt.Rows(x).Item("saldoant")
-                reserv = reserv.Replace(".", "")
-                reserv = reserv.Replace(",", ".")
+                saldoant = dt.Rows(x).Item("saldoant")
+                saldoant = saldoant.Replace(".", "")
+                saldoant = saldoant.Replace(",", ".")
 
                 comision = dt.Rows(x).Item("comision")
                 comision = comision.Replace(".", "")
@@ -1746,9 +1746,9 @@ Public Class Orden
                 AgregarParametro("@anho", anho)
                 AgregarParametro("@mes", mes)
                 AgregarParametro("@nroremision", remision)
-                AgregarParametro("@facant", numfactura)
+                AgregarParametro("@facant", facant)
                 AgregarParametro("@descant", descant)
-                AgregarParametro("@saldoant", reserv)
+                AgregarParametro("@saldoant", saldoant)
                 AgregarParametro("@comision", comision)
                 AgregarParametro("@factura", factura)
                 AgregarParametro("@descuento", descuento)
@@ -1792,7 +1792,7 @@ Public Class Orden
     ''' No header is written here.
     ''' </summary>
     Public Function InsertarSubDetalle(ByVal codEmpresa As Long, ByVal codUsuario As Long, ByVal codOperacionPadre As Long, ByVal mes As String, ByVal anho As String, ByVal dtDetalle As DataTable, ByVal FECHA1 As String, ByVal FECHA2 As String, ByVal codigo_agente As String, ByVal codOperacion As Long) As Boolean
-        Dim tabla As Integer
+        Dim conta As Integer
 
         ' As in InsertarSubPlanilla, the caller's table is emptied and refilled with the parent
         ' sheet's lines for codigo_agente.
@@ -1825,11 +1825,11 @@ Public Class Orden
             cmd.Connection = sqlc
             cmd.CommandText = sql
 
-            ' COUNT always returns exactly one row, so tabla ends as the number of lines already
+            ' COUNT always returns exactly one row, so conta ends as the number of lines already
             ' in the target sheet, or 0 when it has none.
             dr = cmd.ExecuteReader
             While dr.Read
-                tabla = dr("CON")
+                conta = dr("CON")
             End While
             ' The reader must be closed before the INSERTs below. Without MARS a connection cannot
             ' run another command while a reader is open.
@@ -1855,7 +1855,7 @@ Public Class Orden
                 Dim activo As String
                 Dim remision As String
 
-                Dim numfactura As String
+                Dim facant As String
                 Dim descant As String
                 Dim descuento As String
                 Dim pago As String
@@ -1868,7 +1868,7 @@ Public Class Orden
                 Dim arecuperar As String
                 Dim nopag As String
 
-                Dim reserv As String
+                Dim saldoant As String
 
 
                 supcod = dt.Rows(x).Item("supcod")
@@ -1881,9 +1881,9 @@ Public Class Orden
                 nombre = dt.Rows(x).Item("nombre")
                 nombres = dt.Rows(x).Item("nombres")
                 nombreb = dt.Rows(x).Item("nombreb")
-                numfactura = dt.Rows(x).Item("facant")
+                facant = dt.Rows(x).Item("facant")
                 descant = dt.Rows(x).Item("descant")
-                reserv = dt.Rows(x).Item("saldoant")
+                saldoant = dt.Rows(x).Item("saldoant")
                 comision = dt.Rows(x).Item("comision")
                 factura = dt.Rows(x).Item("factura")
                 descuento = dt.Rows(x).Item("descuento")
@@ -1908,17 +1908,17 @@ Public Class Orden
 
                 estado = 0
 
-                numfactura = dt.Rows(x).Item("facant")
-                numfactura = numfactura.Replace(".", "")
-                numfactura = numfactura.Replace(",", ".")
+                facant = dt.Rows(x).Item("facant")
+                facant = facant.Replace(".", "")
+                facant = facant.Replace(",", ".")
 
                 descant = dt.Rows(x).Item("descant")
                 descant = descant.Replace(".", "")
                 descant = descant.Replace(",", ".")
 
-                reserv = dt.Rows(x).Item("saldoant")
-                reserv = reserv.Replace(".", "")
-                reserv = reserv.Replace(",", ".")
+                saldoant = dt.Rows(x).Item("saldoant")
+                saldoant = saldoant.Replace(".", "")
+                saldoant = saldoant.Replace(",", ".")
 
                 comision = dt.Rows(x).Item("comision")
                 comision = comision.Replace(".", "")
@@ -1994,7 +1994,7 @@ Public Class Orden
                         "@facant, @descant, @saldoant, @comision, @factura, @descuento, " & _
                         "@pago, @pagoban, /**/ @pagobansu, /**/ @pagoche, @pagoefe, @tcash, @deposito, @retencion, @apagar, @arecuperar, @nopag, " & _
                         "@anho, @mes, " & "@activo, " & "@nroremision, " & "@multa, " & _
-                        "" & tabla + x + 1 & ", " & "" & estado & ", " & "" & codUsuario & ", " & "0)"
+                        "" & conta + x + 1 & ", " & "" & estado & ", " & "" & codUsuario & ", " & "0)"
                 cmd.Parameters.Clear()
                 AgregarParametro("@supcod", supcod)
                 AgregarParametro("@supervisor", supervisor)
@@ -2009,9 +2009,9 @@ Public Class Orden
                 AgregarParametro("@anho", anho)
                 AgregarParametro("@mes", mes)
                 AgregarParametro("@nroremision", remision)
-                AgregarParametro("@facant", numfactura)
+                AgregarParametro("@facant", facant)
                 AgregarParametro("@descant", descant)
-                AgregarParametro("@saldoant", reserv)
+                AgregarParametro("@saldoant", saldoant)
                 AgregarParametro("@comision", comision)
                 AgregarParametro("@factura", factura)
                 AgregarParametro("@descuento", descuento)
