@@ -64,8 +64,6 @@ Public Class OrdenAdelantos
     Public Sub New()
         cmd = New SqlCommand
         sqlc = New SqlConnection
-        cmd = New SqlCommand
-        sqlc = New SqlConnection
     End Sub
 
     Public Function Insertar(ByVal codEmpresa As Long, ByVal codUsuario As Long, ByVal mes As String, ByVal anho As String, ByVal dtDetalle As DataTable, ByVal FechaAdelanto As String) As Boolean
@@ -181,7 +179,7 @@ Public Class OrdenAdelantos
 
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
-        Dim agecod, cedula, adelanto, interb, zona, deszona, agente, fechaAdelanto As String
+        Dim agecod, cedula, adelanto, interb, zona, deszona, fechaAdelanto As String
         Dim estado, estadogiros, estadomini As Integer
         Dim Activo As String
         Dim LIN As Long
@@ -454,7 +452,6 @@ Public Class OrdenAdelantos
     Public Function Importar(ByVal Libro As String, ByVal Hoja As String, _
                             ByVal Rango As String) As DataTable
 
-        Dim DatosExcel As DataTable
         Dim strConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & Libro & ";Extended Properties=""Excel 12.0 Xml;HDR=YES;"""
         Dim cnConnectionExcel As New OleDbConnection(strConnectionString)
         Try
@@ -464,16 +461,15 @@ Public Class OrdenAdelantos
             End If
         Catch ex2 As Exception
         End Try
-        Dim cmdExcel As New OleDbDataAdapter("Select *  From [" & Hoja & "$]", cnConnectionExcel)
-        Dim dsExcel As New DataTable
+        Dim daExcel As New OleDbDataAdapter("Select *  From [" & Hoja & "$]", cnConnectionExcel)
+        Dim dtExcel As New DataTable
         Try
 
-            cmdExcel.Fill(dsExcel)
+            daExcel.Fill(dtExcel)
         Catch ex As Exception
             MsgBox("Error.... Verifique el Ubicación del Archivo y el Nombre de la Hoja... " & vbCrLf & "De lo Contrario comuniquese con el Administrador del Sistema..", MsgBoxStyle.Critical, "Ingreso Producto por Planilla")
         End Try
-        DatosExcel = dsExcel
-        Return DatosExcel
+        Return dtExcel
     End Function
 
 
@@ -585,7 +581,7 @@ Public Class OrdenAdelantos
         Try
             Dim AGENTE, CEDULA, INTERB, ZONA, NOMAGENTE As String
             Dim SUPCOD, SUPERVISOR, NOMBRE, NOMBRES, NOMBREB As String
-            Dim item As Integer
+            Dim estado As Integer
             Dim FACANT As String
             Dim DESCANT As String
             Dim SALDOANT As String
@@ -673,7 +669,7 @@ Public Class OrdenAdelantos
                 nroremision = dt.Rows(x)("nroremision")
 
                 'Llenar campos
-                item = 0
+                estado = 0
 
                 FACANT = dt.Rows(x)("facant")
                 FACANT = FACANT.Replace(".", "")
@@ -767,7 +763,7 @@ Public Class OrdenAdelantos
                    ", @DEPOSITO, @RETENCION, @APAGAR" & _
                    ", @ARECUPERAR, @NOPAG" & _
                    ", @ANHO, @MES, " & _
-                   "@ACTIVO, @NROREMISION, " & x + 1 & ", " & item & ", " & codUsuario & ", 0)"
+                   "@ACTIVO, @NROREMISION, " & x + 1 & ", " & estado & ", " & codUsuario & ", 0)"
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
                 AgregarParametro("@SUPCOD", SUPCOD)
@@ -837,7 +833,7 @@ Public Class OrdenAdelantos
         Try
             Dim AGENTE, CEDULA, INTERB, ZONA, NOMAGENTE As String
             Dim SUPCOD, SUPERVISOR, NOMBRE, NOMBRES, NOMBREB As String
-            Dim item As Integer
+            Dim estado As Integer
             Dim FACANT As String
             Dim DESCANT As String
             Dim SALDOANT As String
@@ -921,7 +917,7 @@ Public Class OrdenAdelantos
                 nroremision = dt.Rows(x)("nroremision")
 
                 'Llenar campos
-                item = 0
+                estado = 0
 
                 FACANT = dt.Rows(x)("facant")
                 FACANT = FACANT.Replace(".", "")
@@ -1015,7 +1011,7 @@ Public Class OrdenAdelantos
                    ", @DEPOSITO, @RETENCION, @APAGAR" & _
                    ", @ARECUPERAR, @NOPAG" & _
                    ", @ANHO, @MES, " & _
-                   "@ACTIVO, @NROREMISION, " & conta + x + 1 & ", " & item & ", " & codUsuario & ", 0)"
+                   "@ACTIVO, @NROREMISION, " & conta + x + 1 & ", " & estado & ", " & codUsuario & ", 0)"
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
                 AgregarParametro("@SUPCOD", SUPCOD)
@@ -1191,8 +1187,8 @@ Public Class OrdenAdelantos
             For i = 0 To dtSaldoCliente.Rows.Count - 1
                 total = dtSaldoCliente.Rows(i)("SALDOFACTURA")
             Next
-            Dim limite As String = funcion.Descripcion_Tabla("CODCLIENTE", "CLIENTES", "CODPROVEEDOR", codproveedor, codEmpresa)
-            Dim importeLimiteCredito As Double = Convert.ToDouble(funcion.TraeImporte("LIMCREDITO", "CLIENTES", "CODCLIENTE", limite, codEmpresa))
+            Dim codCliente As String = funcion.Descripcion_Tabla("CODCLIENTE", "CLIENTES", "CODPROVEEDOR", codproveedor, codEmpresa)
+            Dim importeLimiteCredito As Double = Convert.ToDouble(funcion.TraeImporte("LIMCREDITO", "CLIENTES", "CODCLIENTE", codCliente, codEmpresa))
             total = total + adelanto
             If importeLimiteCredito > 0 Then
                 If total > importeLimiteCredito Then
